@@ -43,9 +43,9 @@ Module ModuleUpdate
                         Continue For
                     End If
 
-                    'arInfo(0) のフォルダ区切りを逆にする
-                    sFile = arInfo(0).Replace("/", "\")
-                    sFileNoPath = sFile.Substring(sFile.LastIndexOf("\") + 1)
+                    'arInfo(0) のフォルダ区切りをこの環境のものにする
+                    sFile = arInfo(0).Replace("/", Path.DirectorySeparatorChar)
+                    sFileNoPath = sFile.Substring(sFile.LastIndexOf(Path.DirectorySeparatorChar) + 1)
                     If Not isInsideBase(sFile) Then Continue For
                     sURL = arInfo(1)
                     If sURL.IndexOf("http://") < 0 And sURL.IndexOf("https://") < 0 Then
@@ -96,7 +96,7 @@ Module ModuleUpdate
         'アプリケーションのフォルダ内を指す相対パスのみ受け付ける
         Try
             If Path.IsPathRooted(sRelative) Then Return False
-            Dim sBase As String = Path.GetFullPath(Application.StartupPath).TrimEnd("\"c) + "\"
+            Dim sBase As String = Path.GetFullPath(Application.StartupPath).TrimEnd(Path.DirectorySeparatorChar) + Path.DirectorySeparatorChar
             Dim sFull As String = Path.GetFullPath(Path.Combine(sBase, sRelative))
             Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase) AndAlso sFull.Length > sBase.Length
         Catch exPath As Exception

@@ -286,6 +286,9 @@ completed:
         If sMessage <> "" Then
             MessageBox.Show(sMessage, sAppName + "の更新", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
         End If
+        If bExecApplication = True AndAlso sExecute <> "" Then
+            Process.Start(sExecute)
+        End If
         Environment.Exit(bExecApplication)
 
     End Sub
