@@ -57,7 +57,7 @@ Module ModuleUpdate
                     nSize = CType(arInfo(4), Integer)
 
                     Try
-                        fiUpdate = New FileInfo(sFile)
+                        fiUpdate = New FileInfo(Path.Combine(Application.StartupPath, sFile))
                         If fiUpdate.LastWriteTime < sDate + " " + sTime OrElse (fiUpdate.LastWriteTime = sDate + " " + sTime AndAlso fiUpdate.Length <> nSize) Then
                             bDiff = True
                         End If
@@ -84,7 +84,7 @@ Module ModuleUpdate
             End If
         Next
 
-        sMessage = sMessage.TrimEnd(vbCr)
+        sMessage = sMessage.TrimEnd(vbCr, vbLf)
 
         If nSection = 0 Then
             sMessage = "更新情報が見つかりませんでした。"
@@ -169,13 +169,14 @@ Module ModuleUpdate
             End While
 
             'テキスト取得処理
-            getStringByIE = CStr(objIE.document.body.innerText).Replace(vbCrLf, vbLf)
-
-
-            '後始末'objを破棄
-            objIE.quit()
-            objIE = Nothing
-            System.Windows.Forms.MessageBox.Show(getStringByIE, "getStringByIE")
+            Try
+                getStringByIE = CStr(objIE.document.body.innerText).Replace(vbCrLf, vbLf)
+            Finally
+                '後始末'objを破棄
+                objIE.quit()
+                objIE = Nothing
+            End Try
+            Debug.Print(getStringByIE)
         Else
             getStringByIE = ""
 

@@ -134,21 +134,25 @@ Public Class dlForm
                 sFileNoPath = stFileNoPath.Pop
                 Dim nSize As Integer = stSize.Pop
                 Dim sTimestamp As String = stTimestamp.Pop
+                Dim bSaveError As Boolean
                 If Directory.Exists(sSaveFolder) Then
-                    bError = saveFile(cIniTora3, sSaveFolder, sFileNoPath, oWebClient, sURL, sMessage)
+                    bSaveError = saveFile(cIniTora3, sSaveFolder, sFileNoPath, oWebClient, sURL, sMessage)
                 Else
-                    bError = True
+                    bSaveError = True
                     sMessage = "保存先ファイル名：" & sSaveFolder & sFileNoPath & vbLf & vbLf & "エラーの内容：フォルダがありません"
                 End If
-                If bError = True Then GoTo skip
+                If bSaveError = True Then
+                    bError = True
+                    GoTo skip
+                End If
 
                 'ファイルをコピー
                 'ファイルを消す
                 Dim fiDownloaded As New FileInfo(sSaveFolder & sFileNoPath)
                 If fiDownloaded.Length = nSize Then
                     Try
-                        File.Copy(sSaveFolder & sFileNoPath, sFile, True)
-                        fiDownloaded = New FileInfo(sFile)
+                        File.Copy(sSaveFolder & sFileNoPath, Path.Combine(Application.StartupPath, sFile), True)
+                        fiDownloaded = New FileInfo(Path.Combine(Application.StartupPath, sFile))
                         fiDownloaded.LastWriteTime = sTimestamp
                         File.Delete(sSaveFolder & sFileNoPath)
                     Catch exError As Exception
@@ -234,8 +238,11 @@ completed:
                     Dim bb As Byte() = Convert.FromBase64String(sFileBase64)
 
                     fsDownloaded = New FileStream(sSaveFolder + sFileNoPath, FileMode.Create, FileAccess.Write)
-                    fsDownloaded.Write(bb, 0, bb.Length)
-                    fsDownloaded.Close()
+                    Try
+                        fsDownloaded.Write(bb, 0, bb.Length)
+                    Finally
+                        fsDownloaded.Close()
+                    End Try
 
                 Catch exException As Exception
                     'ダウンロードエラー
@@ -278,6 +285,10 @@ completed:
     End Sub
 
     Private Sub bwUpdate_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bwUpdate.RunWorkerCompleted
+        If e.Error IsNot Nothing Then
+            MessageBox.Show(e.Error.Message, Me.Text, MessageBoxButtons.OK, MessageBoxIcon.Error, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
+            Environment.Exit(False)
+        End If
         Dim bExecApplication As Boolean = CType(e.Result, ArrayList)(0)
         Dim sExecute As String = CType(e.Result, ArrayList)(1)
         Dim sMessage As String = CType(e.Result, ArrayList)(2)
@@ -287,7 +298,7 @@ completed:
             MessageBox.Show(sMessage, sAppName + "の更新", MessageBoxButtons.OK, MessageBoxIcon.Information, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly)
         End If
         If bExecApplication = True AndAlso sExecute <> "" Then
-            Process.Start(sExecute)
+            Process.Start(Path.Combine(Application.StartupPath, sExecute))
         End If
         Environment.Exit(bExecApplication)
 

@@ -24,7 +24,7 @@ Module Helpers
         oListener.Stop()
     End Function
 
-    '一時フォルダのファイルを ServerUrl & <一時フォルダからの相対パス> で配信する
+    'このマシンのファイルを ServerUrl & <絶対パス> で配信する
     Private Function Serve() As String
         Serve = "http://127.0.0.1:" & FreePort() & "/"
         oServer.Prefixes.Add(Serve)
@@ -36,7 +36,7 @@ Module Helpers
     Private Sub ServeFiles()
         While True
             Dim oContext As HttpListenerContext = oServer.GetContext()
-            Dim sFile As String = Path.GetTempPath() & oContext.Request.Url.AbsolutePath
+            Dim sFile As String = oContext.Request.Url.AbsolutePath
             If File.Exists(sFile) Then
                 Dim bb As Byte() = File.ReadAllBytes(sFile)
                 oContext.Response.OutputStream.Write(bb, 0, bb.Length)
@@ -48,26 +48,31 @@ Module Helpers
     End Sub
 
     Public Function UrlOf(ByVal sFile As String) As String
-        Return ServerUrl & sFile.Substring(Path.GetTempPath().Length).TrimStart("/"c)
+        Return ServerUrl & sFile.TrimStart("/"c)
     End Function
 
-    'プログラムのフォルダの代わりの一時フォルダ
+    'プログラムのフォルダ(テストでは Application.StartupPath)の中の一時フォルダ
     Public Function NewFolder() As String
-        NewFolder = Path.Combine(Path.GetTempPath(), "syvofen-" & Guid.NewGuid().ToString("N"))
+        NewFolder = Path.Combine(Application.StartupPath, "syvofen-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(NewFolder)
     End Function
+
+    Public Sub DeleteFolders()
+        For Each sFolder As String In Directory.GetDirectories(Application.StartupPath, "syvofen-*")
+            Directory.Delete(sFolder, True)
+        Next
+    End Sub
 
     Public Function WriteList(ByVal sFolder As String, ByVal sList As String) As String
         File.WriteAllText(Path.Combine(sFolder, "list.txt"), sList, SJIS)
         Return UrlOf(Path.Combine(sFolder, "list.txt"))
     End Function
 
-    'sFolder を更新ツールのフォルダかつカレントディレクトリとして npu.ini を書き、DoWork の e.Result を返す
+    'sFolder を更新ツールのフォルダとして npu.ini を書き、DoWork の e.Result を返す。カレントディレクトリはプログラムのフォルダではない
     Public Function RunDoWork(ByVal sFolder As String, ByVal sIni As String, Optional ByVal oForm As SyvoFen.dlForm = Nothing) As ArrayList
         Dim sFld As String = Path.Combine(Application.StartupPath, "upd_fld.ini")
-        Environment.CurrentDirectory = sFolder
         File.WriteAllText(Path.Combine(sFolder, "npu.ini"), "[update]" & vbLf & sIni, SJIS)
-        File.WriteAllText(sFld, "[update]" & vbLf & "updaterdir=" & New Uri(Application.StartupPath & "/").MakeRelativeUri(New Uri(sFolder)).ToString())
+        File.WriteAllText(sFld, "[update]" & vbLf & "updaterdir=" & Path.GetFileName(sFolder))
         Dim e As New System.ComponentModel.DoWorkEventArgs(Nothing)
         Try
             Invoke(If(oForm, New SyvoFen.dlForm), "bwUpdate_DoWork", Nothing, e)
@@ -81,12 +86,15 @@ Module Helpers
         Return GetType(SyvoFen.dlForm).GetMethod(sMethod, BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(oForm, args)
     End Function
 
-    'タイトルが sTitle で始まるウィンドウが見えるたびに xdotool でキーを押しながら action を実行する
-    Public Sub Answering(ByVal sTitle As String, ByVal sKeys As String, ByVal action As Action)
-        Dim bDone As Boolean = False
+    'タイトルが sTitle で始まるウィンドウが見えるたびに xdotool でキーを押しながら action を実行し、押したかどうかを返す
+    Public Function Answering(ByVal sTitle As String, ByVal sKeys As String, ByVal action As Action) As Boolean
+        Dim bDone As Boolean = False, bAnswered As Boolean = False
         Dim tAnswer As New Thread(Sub()
                                       While Not bDone
-                                          If Xdotool("search --onlyvisible --name ^" & sTitle) = 0 Then Xdotool("sleep 0.3 key --delay 200 " & sKeys)
+                                          If Xdotool("search --onlyvisible --name ^" & sTitle) = 0 Then
+                                              Xdotool("sleep 0.3 key --delay 200 " & sKeys)
+                                              bAnswered = True
+                                          End If
                                           Thread.Sleep(300)
                                       End While
                                   End Sub)
@@ -97,7 +105,8 @@ Module Helpers
             bDone = True
             tAnswer.Join()
         End Try
-    End Sub
+        Return bAnswered
+    End Function
 
     Private Function Xdotool(ByVal sArgs As String) As Integer
         Dim pXdotool As Process = Process.Start(New ProcessStartInfo("xdotool", sArgs) With {.UseShellExecute = False, .RedirectStandardOutput = True})

@@ -6,16 +6,25 @@ Imports Xunit
 
 '../shared/JOBS.md の仕事ごとに一つずつ、dlForm がつなぐとおりにプログラムのコードを通す
 Public Class JobTests
+    Implements IDisposable
 
     Private ReadOnly sFolder As String = NewFolder()
+    'リストの中の sFolder (プログラムのフォルダからの相対パス)
+    Private ReadOnly sDir As String = Path.GetFileName(sFolder) & "/"
 
-    '更新が必要な sPath (サーバー側 3 バイト、ローカルの b.txt は古い)のリストを用意する
-    Private Function OutdatedList(ByVal nSize As Integer, Optional ByVal sPath As String = "b.txt") As String
+    Public Sub Dispose() Implements IDisposable.Dispose
+        DeleteFolders()
+    End Sub
+
+    '更新が必要な sPath (サーバー側 3 バイト、ローカルの b.txt は古い)のリストを用意する。sWrongSize はリストと大きさが違い、先に処理される
+    Private Function OutdatedList(ByVal nSize As Integer, Optional ByVal sPath As String = "b.txt", Optional ByVal sWrongSize As String = "") As String
         File.WriteAllText(Path.Combine(sFolder, "b.txt"), "old")
         File.SetLastWriteTime(Path.Combine(sFolder, "b.txt"), New Date(2025, 1, 1))
         Dim sServed As String = Path.Combine(NewFolder(), "b.txt")
         File.WriteAllText(sServed, "new")
-        Return WriteList(sFolder, "[update]" & vbLf & sPath & "?" & UrlOf(sServed) & "?2026/01/02?03:04:05?" & nSize & vbLf)
+        Dim sList As String = "[update]" & vbLf & sDir & sPath & "?" & UrlOf(sServed) & "?2026/01/02?03:04:05?" & nSize & vbLf
+        If sWrongSize <> "" Then sList = sList & sDir & sWrongSize & "?" & UrlOf(sServed) & "?2026/01/02?03:04:05?4" & vbLf
+        Return WriteList(sFolder, sList)
     End Function
 
     <Fact>
@@ -46,7 +55,7 @@ Public Class JobTests
     Public Sub Job3_ListWithoutSchemeIsReadThroughInternetExplorer()
         Dim sList As String = WriteList(sFolder, "[message]" & vbLf & "最新です").Substring("http://".Length)
         Dim arResult As ArrayList = Nothing
-        Answering("getStringByIE", "Return", Sub() arResult = RunDoWork(sFolder, "list=" & sList))
+        Assert.False(Answering("getStringByIE", "Return", Sub() arResult = RunDoWork(sFolder, "list=" & sList)))
         Assert.Equal(True, arResult(0))
         Assert.Equal("最新です", CStr(arResult(2)).TrimEnd())
     End Sub
@@ -81,7 +90,7 @@ Public Class JobTests
         Directory.CreateDirectory(Path.Combine(sFolder, "sub"))
         Dim sServed As String = Path.Combine(NewFolder(), "lib.dll")
         File.WriteAllText(sServed, "lib")
-        Dim sList As String = "[update]" & vbLf & "sub/lib.dll?" & UrlOf(sServed) & "?2026/01/02?03:04:05?3" & vbLf
+        Dim sList As String = "[update]" & vbLf & sDir & "sub/lib.dll?" & UrlOf(sServed) & "?2026/01/02?03:04:05?3" & vbLf
         Dim arResult As ArrayList = RunDoWork(sFolder, "DispConfirmation=0" & vbLf & "list=" & WriteList(sFolder, sList))
         Assert.Equal("", arResult(2))
         Assert.Equal("lib", File.ReadAllText(Path.Combine(sFolder, "sub", "lib.dll")))
@@ -130,7 +139,9 @@ Public Class JobTests
 
     <Fact>
     Public Sub Job9_DownloadFaultsHaveTheirOwnMessage()
-        Dim arResult As ArrayList = RunDoWork(sFolder, "appname=Upd" & vbLf & "DispConfirmation=0" & vbLf & "list=" & OutdatedList(4))
+        'c.txt の失敗は、あとの b.txt の成功で消えない
+        Dim arResult As ArrayList = RunDoWork(sFolder, "appname=Upd" & vbLf & "DispConfirmation=0" & vbLf & "list=" & OutdatedList(3, "b.txt", "c.txt"))
+        Assert.Equal("new", File.ReadAllText(Path.Combine(sFolder, "b.txt")))
         Assert.Equal(False, arResult(0))
         Assert.StartsWith("ダウンロードに失敗しています。", arResult(2))
         Assert.EndsWith("更新が完了するまでUpdは起動できません。", arResult(2))
@@ -162,19 +173,25 @@ Public Class JobTests
     <Fact>
     Public Sub Job11_BuiltProgramStartsExecOnlyWhenItMayStart()
         File.Copy(GetType(SyvoFen.dlForm).Assembly.Location, Path.Combine(sFolder, "SyvoFen.exe"))
-        File.WriteAllText(Path.Combine(sFolder, "app.sh"), "#!/bin/sh" & vbLf & "echo started > started.txt" & vbLf)
+        File.WriteAllText(Path.Combine(sFolder, "app.sh"), "#!/bin/sh" & vbLf & "echo started > ""$(dirname ""$0"")/started.txt""" & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(sFolder, "app.sh")).WaitForExit()
-        Dim sIni As String = "[update]" & vbLf & "appname=Upd" & vbLf & "exec=app.sh" & vbLf & "list=" & UNREACHABLE & vbLf & "list2=" & UNREACHABLE & vbLf & "list3=" & UNREACHABLE & vbLf & "offline="
-        For Each nOffline As Integer In {0, 1}
-            File.WriteAllText(Path.Combine(sFolder, "my.ini"), sIni & nOffline)
+        Dim sIni As String = "[update]" & vbLf & "appname=Upd" & vbLf & "exec=app.sh" & vbLf
+        Dim sUnreachable As String = "list=" & UNREACHABLE & vbLf & "list2=" & UNREACHABLE & vbLf & "list3=" & UNREACHABLE & vbLf
+        '大きさが数字でないリストでは作業中に例外が起き、そのメッセージを出して起動しない
+        Dim sBadList As String = "list=" & WriteList(sFolder, "[update]" & vbLf & "b.txt?h/b?2026/01/02?03:04:05?x") & vbLf
+        'カレントディレクトリは一時フォルダ、exec はプログラムのフォルダのもの
+        For Each oCase In {Tuple.Create(sUnreachable & "offline=0", 0), Tuple.Create(sUnreachable & "offline=1", 255), Tuple.Create(sBadList & "offline=1", 0)}
+            File.Delete(Path.Combine(sFolder, "started.txt"))
+            File.WriteAllText(Path.Combine(sFolder, "my.ini"), sIni & oCase.Item1)
             Dim pUpdater As Process = Nothing
             Answering("Upd", "Return", Sub()
-                                                   pUpdater = Process.Start(New ProcessStartInfo("mono", "SyvoFen.exe MyConf:my.ini") With {.UseShellExecute = False, .WorkingDirectory = sFolder})
-                                                   pUpdater.WaitForExit()
-                                               End Sub)
+                                           pUpdater = Process.Start(New ProcessStartInfo("mono", Path.Combine(sFolder, "SyvoFen.exe") & " MyConf:" & Path.Combine(sFolder, "my.ini")) With {.UseShellExecute = False, .WorkingDirectory = Path.GetTempPath()})
+                                           If Not pUpdater.WaitForExit(30000) Then pUpdater.Kill()
+                                           pUpdater.WaitForExit()
+                                       End Sub)
             Thread.Sleep(500)
-            Assert.Equal(If(nOffline = 1, 255, 0), pUpdater.ExitCode)
-            Assert.Equal(nOffline = 1, File.Exists(Path.Combine(sFolder, "started.txt")))
+            Assert.Equal(oCase.Item2, pUpdater.ExitCode)
+            Assert.Equal(oCase.Item2 = 255, File.Exists(Path.Combine(sFolder, "started.txt")))
         Next
     End Sub
 
