@@ -48,7 +48,7 @@ Public Class JobTests
     Public Sub Job3_ListFallsBackToList2AndReadsShiftJIS()
         Dim sList As String = WriteList(sFolder, "[message]" & vbLf & "最新です")
         Dim arResult As ArrayList = RunDoWork(sFolder, "list=" & UNREACHABLE & vbLf & "list2=" & sList)
-        Assert.Equal("最新です", CStr(arResult(2)).TrimEnd())
+        Assert.Equal("最新です", arResult(2))
     End Sub
 
     <Fact>
@@ -57,7 +57,7 @@ Public Class JobTests
         Dim arResult As ArrayList = Nothing
         Assert.False(Answering("getStringByIE", "Return", Sub() arResult = RunDoWork(sFolder, "list=" & sList)))
         Assert.Equal(True, arResult(0))
-        Assert.Equal("最新です", CStr(arResult(2)).TrimEnd())
+        Assert.Equal("最新です", arResult(2))
     End Sub
 
     <Fact>
@@ -123,8 +123,7 @@ Public Class JobTests
         File.WriteAllBytes(sServed, {0, 1, 2, 255})
         Dim oWebClient As New FailingWebClient
         Dim sSaveFolder As String = sFolder & Path.DirectorySeparatorChar
-        Dim bError As Object = Nothing
-        Answering("getStringByIE", "Return", Sub() bError = Invoke(New SyvoFen.dlForm, "saveFile", New SyvoFen.ClassIniTora3(Path.Combine(sFolder, "proxy.ini")), sSaveFolder, "e.bin", oWebClient, UrlOf(sServed), ""))
+        Dim bError As Object = Invoke(New SyvoFen.dlForm, "saveFile", New SyvoFen.ClassIniTora3(Path.Combine(sFolder, "proxy.ini")), sSaveFolder, "e.bin", oWebClient, UrlOf(sServed), "")
         Assert.Equal(False, bError)
         Assert.Equal(New Byte() {0, 1, 2, 255}, File.ReadAllBytes(Path.Combine(sFolder, "e.bin")))
     End Sub
