@@ -24,8 +24,8 @@ Public Class dlForm
     End Sub
 
     Private Sub bwUpdate_DoWork(ByVal sender As Object, ByVal e As System.ComponentModel.DoWorkEventArgs) Handles bwUpdate.DoWork
-        Dim QUOTATION As String = """"
-        Dim bCheck As Boolean = True
+        Dim sBuffer As String = ""
+        Dim bExecApplication As Boolean = True
         Dim sMessage As String = ""
         Dim stFile As New Stack
         Dim stFileNoPath As New Stack
@@ -46,7 +46,6 @@ Public Class dlForm
         bwUpdate.ReportProgress(5)
 
         'iniファイルから情報を取得
-        sListini = Nothing
         If File.Exists(sPathUpdater + "\tora3.ini") Then
             sListini = sPathUpdater + "\tora3.ini"
         Else
@@ -65,16 +64,16 @@ Public Class dlForm
         'Listファイルから最新のファイルの保存位置などの情報の読み込み
 
         With cIniTora3
-            sMessage = getUpdateInfo(.sUser, .sPassword, .sList1, .sList2, .sList3, .nOffline, QUOTATION, bCheck)
+            sMessage = getUpdateInfo(.sUser, .sPassword, .sList1, .sList2, .sList3, .nOffline, sBuffer, bExecApplication)
         End With
 
         'データを取得するとき，メッセージに取得エラーを返す
 
         bwUpdate.ReportProgress(15)
 
-        If bCheck = False Then
+        If bExecApplication = False Then
             If cIniTora3.nOffline = 1 Then
-                bCheck = True
+                bExecApplication = True
                 sMessage = "更新情報の取得ができませんでした。" + vbLf + "しばらく経ってからお試し下さい。" + vbLf & _
                             "（" + sMessage + "）" + vbLf + vbLf + cIniTora3.sAppName + "は起動します。"
             Else
@@ -86,7 +85,7 @@ Public Class dlForm
         Else
             sMessage = ""
             bMustUpdate = (cIniTora3.nOffline = 0)
-            Call checkUp2Date(QUOTATION, stFile, stFileNoPath, stURL, stSize, stTimestamp, sMessage, bMustUpdate)
+            Call checkUp2Date(sBuffer, stFile, stFileNoPath, stURL, stSize, stTimestamp, sMessage, bMustUpdate)
 
             If stFile.Count > 0 Then
                 If sMessage = "" Then
@@ -97,13 +96,13 @@ Public Class dlForm
                     End If
                 End If
                 bwUpdate.ReportProgress(20, stFile.Count)
-                sMessage = doUpdate(cIniTora3, sPathUpdater, stFile, stFileNoPath, stURL, stSize, stTimestamp, sMessage, bMustUpdate, bCheck)
+                sMessage = doUpdate(cIniTora3, sPathUpdater, stFile, stFileNoPath, stURL, stSize, stTimestamp, sMessage, bMustUpdate, bExecApplication)
             End If
 
         End If
 
         Dim arInfo As New ArrayList
-        arInfo.Add(bCheck)
+        arInfo.Add(bExecApplication)
         arInfo.Add(cIniTora3.sExecute)
         arInfo.Add(sMessage)
         arInfo.Add(cIniTora3.sAppName)
@@ -114,12 +113,12 @@ Public Class dlForm
 
     Private Function doUpdate(ByVal cIniTora3 As ClassIniTora3, ByVal sPathUpdater As String, ByVal stFile As Stack, ByVal stFileNoPath As Stack, ByVal stURL As Stack, ByVal stSize As Stack, ByVal stTimestamp As Stack, ByVal sMessage As String, ByVal bMustUpdate As Boolean, ByRef bExecApplication As Boolean) As String
         Dim oWebClient As New WebClient
-        Dim bFileSetTimestampError As Object = False
-        Dim bError As Object = False
-        Dim bFileCopyError As Object = False
+        Dim bFileSizeError As Boolean = False
+        Dim bError As Boolean = False
+        Dim bFileCopyError As Boolean = False
         Dim sFile As String
         Dim sFileNoPath As String
-        Dim sSaveFolder As Object = Path.GetTempPath + "\"
+        Dim sSaveFolder As String = Path.GetTempPath + "\"
         oWebClient.Credentials = New NetworkCredential(cIniTora3.sUser, cIniTora3.sPassword)
         doUpdate = ""
 
@@ -166,7 +165,7 @@ Public Class dlForm
                         setRunOnce("del_" + sFileNoPath.Replace("\", "-"), Environment.GetEnvironmentVariable("ComSpec") + " /c del """ & sSaveFolder & sFileNoPath & """")
                     End Try
                 Else
-                    bFileSetTimestampError = True
+                    bFileSizeError = True
                     bError = True
                 End If
 skip:
@@ -176,7 +175,7 @@ skip:
             bExecApplication = Not bError And Not bFileCopyError And bMustUpdate Or Not bMustUpdate
             If bExecApplication = True Then
                 If bError = True Then
-                    If bFileSetTimestampError = True Then
+                    If bFileSizeError = True Then
                         sMessage = "ダウンロードに失敗しています。" + vbLf + "この状態が何度も続くようでしたらアプリケーションの開発元にお問い合わせ下さい。" & vbLf & _
                                    cIniTora3.sAppName + "を起動します。"
                     Else
@@ -194,7 +193,7 @@ skip:
                 End If
             Else
                 If bError = True Then
-                    If bFileSetTimestampError = True Then
+                    If bFileSizeError = True Then
                         sMessage = "ダウンロードに失敗しています。" + vbLf + "この状態が何度も続くようでしたらアプリケーションの開発元にお問い合わせ下さい。" & vbLf & _
                                    "更新が完了するまで" + cIniTora3.sAppName + "は起動できません。"
                     Else
@@ -235,11 +234,11 @@ completed:
             Catch exError As Exception
                 Try
                     Dim sFileBase64 As String = getStringByIE(cIniTora3.sBase64ProxyUrl + "?file=" + HttpUtility.UrlEncode(sURL))
-                    Dim bb As Byte() = Convert.FromBase64String(sFileBase64)
+                    Dim arFileBytes As Byte() = Convert.FromBase64String(sFileBase64)
 
                     fsDownloaded = New FileStream(sSaveFolder + sFileNoPath, FileMode.Create, FileAccess.Write)
                     Try
-                        fsDownloaded.Write(bb, 0, bb.Length)
+                        fsDownloaded.Write(arFileBytes, 0, arFileBytes.Length)
                     Finally
                         fsDownloaded.Close()
                     End Try
@@ -262,11 +261,11 @@ completed:
     End Function
 
     Private Sub setRunOnce(ByVal sName As String, ByVal sValue As String)
-        Dim myKey3 As RegistryKey = Microsoft.Win32.Registry.CurrentUser. _
+        Dim rkRunOnce As RegistryKey = Microsoft.Win32.Registry.CurrentUser. _
             OpenSubKey("Software\Microsoft\Windows\CurrentVersion\RunOnce", True)
-        myKey3.SetValue(sName, sValue)
+        rkRunOnce.SetValue(sName, sValue)
 
-        myKey3.Close()
+        rkRunOnce.Close()
     End Sub
 
     Private Sub bwUpdate_ProgressChanged(ByVal sender As Object, ByVal e As System.ComponentModel.ProgressChangedEventArgs) Handles bwUpdate.ProgressChanged
