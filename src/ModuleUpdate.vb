@@ -17,7 +17,6 @@ Module ModuleUpdate
         Dim sFileNoPath As String
         Dim arInfo() As String
         Dim nSize As Integer
-        Dim exError As Exception
 
         For Each sLine As String In sBuffer.Split(vbLf)
             bDiff = False
@@ -62,7 +61,7 @@ Module ModuleUpdate
                             bDiff = True
                         End If
 
-                    Catch exError
+                    Catch exError As Exception
                         bDiff = True
                     End Try
 
