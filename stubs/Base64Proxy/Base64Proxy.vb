@@ -13,15 +13,15 @@ Module Program
         oListener.Start()
         While True
             Dim oContext As HttpListenerContext = oListener.GetContext()
-            Dim bb As Byte()
+            Dim arBody As Byte()
             Try
-                bb = Encoding.ASCII.GetBytes(Convert.ToBase64String(New WebClient().DownloadData(oContext.Request.QueryString("file"))))
+                arBody = Encoding.ASCII.GetBytes(Convert.ToBase64String(New WebClient().DownloadData(oContext.Request.QueryString("file"))))
             Catch exError As Exception
                 oContext.Response.StatusCode = 502
-                bb = Encoding.UTF8.GetBytes(exError.Message)
+                arBody = Encoding.UTF8.GetBytes(exError.Message)
             End Try
             oContext.Response.ContentType = "text/plain"
-            oContext.Response.OutputStream.Write(bb, 0, bb.Length)
+            oContext.Response.OutputStream.Write(arBody, 0, arBody.Length)
             oContext.Response.Close()
         End While
     End Sub
