@@ -4,8 +4,8 @@ Imports System.Threading
 Imports Microsoft.Win32
 Imports Xunit
 
-'../shared/JOBS.md の仕事ごとに一つずつ、dlForm がつなぐとおりにプログラムのコードを通す
-Public Class JobTests
+'プログラムの仕事ごとに一つずつ、dlForm がつなぐとおりにプログラムのコードを通す
+Public Class UpdaterTests
     Implements IDisposable
 
     Private ReadOnly sFolder As String = NewFolder()
@@ -28,7 +28,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub Job1_StartShowsDialogAndThenAppName()
+    Public Sub StartShowsDialogAndThenAppName()
         Dim oForm As New SyvoFen.dlForm
         Assert.Equal("プログラムの自動更新", oForm.Text)
         Assert.Equal("最新のファイルがないか確認しています...", oForm.lblStatus.Text)
@@ -37,7 +37,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job2_Tora3IniComesBeforeNpuIni()
+    Public Sub Tora3IniComesBeforeNpuIni()
         File.WriteAllText(Path.Combine(sFolder, "tora3.ini"), "[Update]" & vbLf & "AppName = 寅" & vbLf & "list=" & UNREACHABLE & vbLf & "exec=app.exe", SJIS)
         Dim arResult As ArrayList = RunDoWork(sFolder, "appname=npu")
         Assert.Equal("寅", arResult(3))
@@ -45,14 +45,14 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job3_ListFallsBackToList2AndReadsShiftJIS()
+    Public Sub ListFallsBackToList2AndReadsShiftJIS()
         Dim sList As String = WriteList(sFolder, "[message]" & vbLf & "最新です")
         Dim arResult As ArrayList = RunDoWork(sFolder, "list=" & UNREACHABLE & vbLf & "list2=" & sList)
         Assert.Equal("最新です", arResult(2))
     End Sub
 
     <Fact>
-    Public Sub Job3_ListWithoutSchemeIsReadThroughInternetExplorer()
+    Public Sub ListWithoutSchemeIsReadThroughInternetExplorer()
         Dim sList As String = WriteList(sFolder, "[message]" & vbLf & "最新です").Substring("http://".Length)
         Dim arResult As ArrayList = Nothing
         Assert.False(Answering("getStringByIE", "Return", Sub() arResult = RunDoWork(sFolder, "list=" & sList)))
@@ -61,7 +61,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job4_UnreachableListLetsStartOnlyWhenOffline()
+    Public Sub UnreachableListLetsStartOnlyWhenOffline()
         Dim sLists As String = "appname=Upd" & vbLf & "list=" & UNREACHABLE & vbLf & "list2=" & UNREACHABLE & vbLf & "list3=" & UNREACHABLE & vbLf
         Dim arResult As ArrayList = RunDoWork(sFolder, sLists & "offline=1")
         Assert.Equal(True, arResult(0))
@@ -73,7 +73,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job5_6_UpdateReplacesOutdatedFileAfterYes()
+    Public Sub UpdateReplacesOutdatedFileAfterYes()
         Dim oForm As New SyvoFen.dlForm
         Dim sIni As String = "appname=Upd" & vbLf & "list=" & OutdatedList(3)
         Dim arResult As ArrayList = Nothing
@@ -86,7 +86,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job6_FileInSubfolderIsNotFetchedAgain()
+    Public Sub FileInSubfolderIsNotFetchedAgain()
         Directory.CreateDirectory(Path.Combine(sFolder, "sub"))
         Dim sServed As String = Path.Combine(NewFolder(), "lib.dll")
         File.WriteAllText(sServed, "lib")
@@ -100,7 +100,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job7_DeclineStartsOnlyWhenNotCompulsory()
+    Public Sub DeclineStartsOnlyWhenNotCompulsory()
         Dim sIni As String = "appname=Upd" & vbLf & "list=" & OutdatedList(3) & vbLf & "offline="
         Dim arResult As ArrayList = Nothing
         Answering("Upd", "Tab Return", Sub() arResult = RunDoWork(sFolder, sIni & "0"))
@@ -113,7 +113,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job8_DirectDownloadFailureGoesThroughBase64Proxy()
+    Public Sub DirectDownloadFailureGoesThroughBase64Proxy()
         Dim nPort As Integer = FreePort()
         Dim tProxy As New Thread(Sub() Base64Proxy.Program.Main({nPort.ToString()}))
         tProxy.IsBackground = True
@@ -137,7 +137,7 @@ Public Class JobTests
     End Class
 
     <Fact>
-    Public Sub Job9_DownloadFaultsHaveTheirOwnMessage()
+    Public Sub DownloadFaultsHaveTheirOwnMessage()
         'c.txt の失敗は、あとの b.txt の成功で消えない
         Dim arResult As ArrayList = RunDoWork(sFolder, "appname=Upd" & vbLf & "DispConfirmation=0" & vbLf & "list=" & OutdatedList(3, "b.txt", "c.txt"))
         Assert.Equal("new", File.ReadAllText(Path.Combine(sFolder, "b.txt")))
@@ -150,7 +150,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_FileThatCannotBeCopiedIsLeftForRunOnce()
+    Public Sub FileThatCannotBeCopiedIsLeftForRunOnce()
         Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\RunOnce").Close()
         'フォルダ f がファイルなので f/b.txt にはコピーできない
         Dim sList As String = OutdatedList(3, "f/b.txt")
@@ -170,7 +170,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_BuiltProgramStartsExecOnlyWhenItMayStart()
+    Public Sub BuiltProgramStartsExecOnlyWhenItMayStart()
         File.Copy(GetType(SyvoFen.dlForm).Assembly.Location, Path.Combine(sFolder, "SyvoFen.exe"))
         File.WriteAllText(Path.Combine(sFolder, "app.sh"), "#!/bin/sh" & vbLf & "echo started > ""$(dirname ""$0"")/started.txt""" & vbLf)
         Process.Start("chmod", "+x " & Path.Combine(sFolder, "app.sh")).WaitForExit()
