@@ -7,7 +7,7 @@ Imports System.Threading
 Imports System.Windows.Forms
 Imports Xunit
 
-'テストは同じカレントディレクトリと upd_fld.ini を使うので順に実行する
+'テストは同じ upd_fld.ini と RunOnce キーを使うので順に実行する
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Module Helpers
@@ -38,8 +38,8 @@ Module Helpers
             Dim oContext As HttpListenerContext = oServer.GetContext()
             Dim sFile As String = oContext.Request.Url.AbsolutePath
             If File.Exists(sFile) Then
-                Dim bb As Byte() = File.ReadAllBytes(sFile)
-                oContext.Response.OutputStream.Write(bb, 0, bb.Length)
+                Dim arBody As Byte() = File.ReadAllBytes(sFile)
+                oContext.Response.OutputStream.Write(arBody, 0, arBody.Length)
             Else
                 oContext.Response.StatusCode = 404
             End If
